@@ -145,8 +145,8 @@ Public Class taltaTro_Registry
 
             ' The version file is read only when no version is stored in the settings.
             If Len(Version) = 0 Then
+                Dim fnr As Integer = FreeFile()
                 Try
-                    Dim fnr As Integer = FreeFile()
                     'Versionsdatei einlesen, falls vorhanden
                     If System.IO.File.Exists(AppPath & "\version.dat") Then
                         FileOpen(fnr, AppPath & "\version.dat", OpenMode.Input)
@@ -155,7 +155,7 @@ Public Class taltaTro_Registry
                     End If
 
                 Catch ex As Exception
-
+                    FileClose(fnr)
                 End Try
             End If
             Return Version
